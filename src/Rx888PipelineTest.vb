@@ -60,6 +60,28 @@ Friend Module Rx888PipelineTest
         Return result
     End Function
 
+    ''' <summary>
+    ''' Reads one BufferSize transfer at a time from one stream session, which nothing else reads,
+    ''' and hands each to the workers without blocking. A full queue drops the buffer.
+    ''' </summary>
+    Private Sub RunProducer(continueAcquisition As Func(Of Stopwatch, Boolean), processingQueue As BlockingCollection(Of Byte()), result As PipelineResult)
+        Using session = New Rx888RawCapture.StreamSession()
+            Dim input = session.Endpoint
+            Dim timer = Stopwatch.StartNew()
+            While continueAcquisition(timer)
+                Dim data = New Byte(BufferSize - 1) {}
+                Dim count = data.Length
+                If Not input.XferData(data, count) Then
+                    Threading.Interlocked.Increment(result.UsbFailures)
+                    Continue While
+                End If
+                Threading.Interlocked.Increment(result.ReceivedBuffers)
+                If Not processingQueue.TryAdd(data) Then Threading.Interlocked.Increment(result.DroppedBuffers)
+            End While
+            result.AcquisitionSeconds = timer.Elapsed.TotalSeconds
+        End Using
+    End Sub
+
     Friend NotInheritable Class PipelineResult
         ''' <summary>
         ''' These are fields rather than properties so they can be passed ByRef to Interlocked.
