@@ -87,18 +87,18 @@ Public NotInheritable Class CyUSBDevice
     ''' the phase running on from the previous read, plus uniform noise of +-16 counts.
     ''' </summary>
     Friend Sub FillSamples(buffer As Byte(), count As Integer)
-        Dim frequency, amplitudeDb As Double
+        Dim frequency, amplitude As Double
         If (Gpio And &H8000UI) <> 0 Then
-            ' The tuner mixes the tone down to its 4.57 MHz IF and turns the spectrum over.
+            ' The tuner mixes the tone down to its 4.57 MHz IF and turns the spectrum over; the
+            ' tone is heard only while the tuner is on and the IF lies between 0 and 32 MHz.
             frequency = 4570000.0R - (toneHz - TunerCentreHz)
-            amplitudeDb = -1.0R * Argument(1)
-            If Not TunerOn OrElse frequency < 0 OrElse frequency > SampleRate / 2 Then frequency = -1
+            amplitude = 8192.0R * 10.0R ^ (-1.0R * Argument(1) / 20.0R)
+            If Not TunerOn OrElse frequency < 0 OrElse frequency > SampleRate / 2 Then amplitude = 0
         Else
             frequency = toneHz
-            amplitudeDb = -0.5R * Argument(&HA)
+            amplitude = 8192.0R * 10.0R ^ (-0.5R * Argument(&HA) / 20.0R)
         End If
-        Dim amplitude = If(frequency < 0, 0.0R, 8192.0R * 10.0R ^ (amplitudeDb / 20.0R))
-        Dim stepSize = 2.0R * Math.PI * Math.Max(frequency, 0) / SampleRate
+        Dim stepSize = 2.0R * Math.PI * frequency / SampleRate
         For index = 0 To count \ 2 - 1
             Dim value = amplitude * Math.Sin(phase) + (random.NextDouble() * 32.0R - 16.0R)
             phase = (phase + stepSize) Mod (2.0R * Math.PI)
