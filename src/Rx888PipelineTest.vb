@@ -46,12 +46,16 @@ Friend Module Rx888PipelineTest
             Finally
                 ' CompleteAdding ends GetConsumingEnumerable, so workers drain the queue and exit.
                 ' WaitAll must come before disposal so no processor is released mid-buffer. A
-                ' worker exception surfaces here as an AggregateException.
+                ' worker exception surfaces here as an AggregateException, once every worker has
+                ' finished, and the processors are released either way.
                 processingQueue.CompleteAdding()
-                Task.WaitAll(workers)
-                For Each processor In processors
-                    processor.Dispose()
-                Next
+                Try
+                    Task.WaitAll(workers)
+                Finally
+                    For Each processor In processors
+                        processor.Dispose()
+                    Next
+                End Try
                 processingTimer.Stop()
                 ' Timing starts before the workers are created, so this includes acquisition time.
                 result.ProcessingSeconds = processingTimer.Elapsed.TotalSeconds

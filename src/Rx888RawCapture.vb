@@ -251,10 +251,20 @@ Friend Module Rx888RawCapture
                 devices.Dispose()
                 Throw New InvalidOperationException("RX888 bulk input endpoint 0x81 was not found.")
             End If
-            SendCommand(device, StopFx3, 0)
-            Configure64MhzSampleClock(device)
-            ConfigureInput(device)
-            SendCommand(device, StartFx3, 0)
+            Try
+                SendCommand(device, StopFx3, 0)
+                Configure64MhzSampleClock(device)
+                ConfigureInput(device)
+                SendCommand(device, StartFx3, 0)
+            Catch
+                ' Dispose stops streaming and releases the list. A failing stop is ignored so the
+                ' first error is the one thrown.
+                Try
+                    Dispose()
+                Catch
+                End Try
+                Throw
+            End Try
         End Sub
 
         Friend Function ReadSamples() As Short()
