@@ -91,7 +91,7 @@ Friend Module Rx888OperatingSettings
 
     Friend Function CreateExportPlan() As ExportPlan
         ' 64e6 / 4096 = 15625 Hz per bin.
-        Dim channelBinWidth As Double = SampleRate / 4096.0
+        Dim channelBinWidth As Double = SampleRate / FftSize
         ' This check runs before the mode-specific range checks, so a reversed range always
         ' reports this message.
         If StopFrequencyMhz <= StartFrequencyMhz Then
@@ -142,11 +142,11 @@ Friend Module Rx888OperatingSettings
                 "Stop frequency must be greater than start frequency by at least one FFT bin.")
         End If
 
-        Dim inputChannelCount As Integer = lastBin - firstBin + 1
+        Dim inputBinCount As Integer = lastBin - firstBin + 1
         Return New ExportPlan With {
             .FirstBin = firstBin,
-            .InputBinCount = inputChannelCount,
-            .OutputChannelCount = Math.Min(inputChannelCount, MaximumRssChannels),
+            .InputBinCount = inputBinCount,
+            .OutputChannelCount = Math.Min(inputBinCount, MaximumRssChannels),
             .StartFrequencyHz = StartFrequencyMhz * 1000000.0,
             .StopFrequencyHz = StopFrequencyMhz * 1000000.0,
             .InvertInputSpectrum = invertInputSpectrum
