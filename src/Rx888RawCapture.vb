@@ -111,8 +111,7 @@ Friend Module Rx888RawCapture
     ''' Windows x86/x64. SendCommand64 sends 8 bytes.
     ''' </summary>
     Private Sub SendCommand(device As CyUSB.CyUSBDevice, request As Byte, value As UInteger)
-        Dim data = BitConverter.GetBytes(value)
-        ControlWrite(device, request, 0, 0, data)
+        ControlWrite(device, request, 0, 0, BitConverter.GetBytes(value))
     End Sub
 
     Private Sub SendCommand64(device As CyUSB.CyUSBDevice, request As Byte, value As ULong)
@@ -129,7 +128,7 @@ Friend Module Rx888RawCapture
             ' 20 and 64 gives 28. VGA is capped at 15, while direct mode passes both settings
             ' uncapped.
             SendArgument(device, R82xxAttenuation, CUShort(Math.Min(28, Rx888OperatingSettings.AttenuationSteps \ 2)))
-            SendArgument(device, R82xxVga, CUShort(Math.Min(15, CInt(Rx888OperatingSettings.VgaSetting))))
+            SendArgument(device, R82xxVga, CUShort(Math.Min(15, Rx888OperatingSettings.VgaSetting)))
             ' This is the centre frequency in Hz: (start + stop) / 2 × 1e6. For 100 and 110 MHz it
             ' is 105,000,000. CULng rounds to nearest and throws on a negative result.
             Dim tuningWord = CULng((Rx888OperatingSettings.StartFrequencyMhz + Rx888OperatingSettings.StopFrequencyMhz) * 500000.0R)
