@@ -5,7 +5,7 @@ Friend Module Rx888PipelineTest
     Private Const QueueSize As Integer = 16
     Private Const BufferSize As Integer = 131072
     ''' <summary>
-    ''' 131072 / 4096 = 32 buffers can wait in the queue before adding blocks.
+    ''' 131072 / 4096 = 32 buffers can wait in the queue; the producer drops any more.
     ''' </summary>
     Private Const ProcessingQueueCapacity As Integer = BufferSize \ FftSize
     Private Const WorkerCount As Integer = 4
@@ -24,23 +24,23 @@ Friend Module Rx888PipelineTest
             Dim processingTimer = Stopwatch.StartNew()
             ' Each worker gets its own processor, and no instance is shared between tasks.
             Dim processors = Enumerable.Range(0, WorkerCount).Select(Function(workerNumber) New FftwProcessor()).ToArray()
-            Dim workers = processors.Select(Function(processor, workerNumber) Task.Run(Sub()
-                                                                                          For Each bytes In processingQueue.GetConsumingEnumerable()
-                                                                                              Dim samples = New Short(bytes.Length \ 2 - 1) {}
-                                                                                              ' Each buffer must hold an even number of bytes.
-                                                                                              ' Otherwise BlockCopy overruns samples and throws.
-                                                                                              Buffer.BlockCopy(bytes, 0, samples, 0, bytes.Length)
-                                                                                              Dim spectrum = processor.ProcessBuffer(samples)
-                                                                                              ' Workers race on this write, so LatestSpectrum
-                                                                                              ' holds the last one written, which may not come
-                                                                                              ' from the newest buffer.
-                                                                                              result.LatestSpectrum = spectrum
-                                                                                              ' The handler runs concurrently on several worker
-                                                                                              ' threads.
-                                                                                              spectrumHandler?.Invoke(spectrum)
-                                                                                              Threading.Interlocked.Increment(result.ProcessedBuffers)
-                                                                                          Next
-                                                                                      End Sub)).ToArray()
+            Dim workers = processors.Select(Function(processor) Task.Run(Sub()
+                                                                            For Each bytes In processingQueue.GetConsumingEnumerable()
+                                                                                Dim samples = New Short(bytes.Length \ 2 - 1) {}
+                                                                                ' Each buffer must hold an even number of bytes.
+                                                                                ' Otherwise BlockCopy overruns samples and throws.
+                                                                                Buffer.BlockCopy(bytes, 0, samples, 0, bytes.Length)
+                                                                                Dim spectrum = processor.ProcessBuffer(samples)
+                                                                                ' Workers race on this write, so LatestSpectrum
+                                                                                ' holds the last one written, which may not come
+                                                                                ' from the newest buffer.
+                                                                                result.LatestSpectrum = spectrum
+                                                                                ' The handler runs concurrently on several worker
+                                                                                ' threads.
+                                                                                spectrumHandler?.Invoke(spectrum)
+                                                                                Threading.Interlocked.Increment(result.ProcessedBuffers)
+                                                                            Next
+                                                                        End Sub)).ToArray()
             Try
                 RunProducer(continueAcquisition, processingQueue, result)
             Finally
